@@ -1,0 +1,2 @@
+Public Class FormatText
+End Class

@@ -1,0 +1,2 @@
+Public Class GenReports
+End Class

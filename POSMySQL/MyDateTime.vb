@@ -1,0 +1,2 @@
+Public Class MyDateTime
+End Class
