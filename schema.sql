@@ -1,0 +1,10 @@
+CREATE TABLE Property (PropertyID int, ImportDataToCopyTable int);
+INSERT INTO Property VALUES (1, 0);
+CREATE TABLE TableZone (ZoneID int, ZoneName varchar(50));
+CREATE TABLE TableNo (TableID int, ZoneID int);
+CREATE TABLE Session (SessionID int, ComputerID int, SessionDate date, OpenSessionDateTime datetime);
+CREATE TABLE ordertransaction (TransactionID int, ComputerID int, ShopID int, TableID int, SessionID int, CloseComputerID int, TransactionStatusID int, ReceiptID int, ReceiptMonth int, ReceiptYear int, SaleDate date);
+CREATE TABLE paydetail (TransactionID int, ComputerID int, PayTypeID int, Amount decimal(12,2), BankName int, CreditCardType int, CreditCardNo varchar(30), ExpireMonth int, ExpireYear int);
+CREATE TABLE BankName (BankNameID int, BankName varchar(50));
+CREATE TABLE CreditCardType (CCTypeID int, CreditCardType varchar(50));
+CREATE TABLE DocumentType (DocumentTypeID int, ComputerID int, LangID int, DocumentTypeHeader varchar(20));
