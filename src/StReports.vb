@@ -106,8 +106,8 @@ Public Class StReports
             End If
         End If
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummySession", objCnn)
-        objDB.sqlExecute("create table DummySession (SessionID int, ComputerID int, SessionNumber smallint, PRIMARY KEY (SessionID,ComputerID))", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySession", objCnn)
+        objDB.sqlExecute("create temporary table DummySession (SessionID int, ComputerID int, SessionNumber smallint, PRIMARY KEY (SessionID,ComputerID))", objCnn)
         Dim SessionDT As DataTable = objDB.List("select DAYOFMONTH(SessionDate) AS SDay, MONTH(SessionDate) AS MDay, YEAR(SessionDate) AS YDay, SessionID, ComputerID from Session where  0=0 " & SqlSession & " order by SessionDate,OpenSessionDateTime", objCnn)
         Dim tempA As String = ""
         Dim tempB As String = ""
@@ -132,7 +132,7 @@ Public Class StReports
 
         CreditCardByZoneDT = objDB.List(sqlStmt, objCnn)
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummySession", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySession", objCnn)
         Return CreditCardByZoneDT
     End Function
 

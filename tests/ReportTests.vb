@@ -2,7 +2,8 @@
 Public Class ReportTests
     Implements IDisposable
 
-    Private ReadOnly cnn As New OdbcConnection("Driver={MariaDB Unicode};Server=localhost;Database=pos;User=pos;Password=pos;")
+    Private Const ConnectionString As String = "Driver={MariaDB Unicode};Server=localhost;Database=pos;User=pos;Password=pos;"
+    Private ReadOnly cnn As New OdbcConnection(ConnectionString)
     Private ReadOnly db As New CDBUtil
 
     Public Sub New()
@@ -58,6 +59,18 @@ Public Class ReportTests
     <Fact>
     Public Sub DateRangeCountsSessionsInTheRange()
         Assert.Equal({"8|Hall|1", "7|Garden|1"}, Report(False, "'2026-11-06'", "'2026-12-02'", "", 1, "", "TransactionID", "ZoneName", "SessionID"))
+    End Sub
+
+    <Fact>
+    Public Sub SessionTableOfAnotherConnectionIsLeftAlone()
+        Using other As New OdbcConnection(ConnectionString)
+            other.Open()
+            db.sqlExecute("create table DummySession (SessionID int, ComputerID int, SessionNumber smallint)", other)
+            db.sqlExecute("insert into DummySession values (9,9,9)", other)
+            Assert.Equal({"1|1", "2|1", "3|1", "5|2", "7|1", "4|2"}, Report(True, "", "", "", 1, "", "TransactionID", "SessionID"))
+            Assert.Equal(1, db.List("select * from DummySession", other).Rows.Count)
+            db.sqlExecute("drop table DummySession", other)
+        End Using
     End Sub
 
     <Fact>
