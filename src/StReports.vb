@@ -33,10 +33,10 @@ Public Class StReports
         objPrefDT = Prefs.PropertyInfo(1, objCnn)
         If objPrefDT.Rows(0).Item("ImportDataToCopyTable") = 1 Then
             Dim tempShopID As String = ""
-            For i = 1 To 4 - Len(ShopIDList.ToString)
+            For i = 1 To 4 - Len(ShopIDList)
                 tempShopID = tempShopID & "0"
             Next
-            ShopID = tempShopID & ShopIDList.ToString
+            ShopID = tempShopID & ShopIDList
         Else
             ShopID = ""
         End If
