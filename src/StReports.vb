@@ -17,12 +17,12 @@ Public Class StReports
         Dim strCriteria As String = ""
 
         Dim ShopID As String
-        Dim HeaderBar2 As String
-        Dim OtherCriteria As String
+        Dim AmountColumn As String
+        Dim GroupByClause As String
         Dim objPrefDT As DataTable
         Dim Prefs As New CPreferences
         Dim CreditCardByZoneDT As Data.DataTable
-        Dim GroupOption As String
+        Dim OrderByClause As String
         Dim sDate As Integer
         Dim i As Integer
         Dim SqlSession As String
@@ -69,40 +69,40 @@ Public Class StReports
             End If
         End If
 
-        HeaderBar2 = ""
-        OtherCriteria = ""
-        GroupOption = " Order By tz.ZoneID,ds.SessionNumber,a.ShopID,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID"
-        HeaderBar2 = "SUM(b.Amount) AS totalAmount"
+        AmountColumn = ""
+        GroupByClause = ""
+        OrderByClause = " Order By tz.ZoneID,ds.SessionNumber,a.ShopID,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID"
+        AmountColumn = "SUM(b.Amount) AS totalAmount"
         If GroupByOption = 2 Then
             If GroupDate = True Then
-                OtherCriteria = " Group By tz.ZoneID,ds.SessionNumber,a.SaleDate,b.CreditCardType,tz.ZoneName"
-                GroupOption = " Order By tz.ZoneID,ds.SessionNumber,a.SaleDate,b.CreditCardType"
+                GroupByClause = " Group By tz.ZoneID,ds.SessionNumber,a.SaleDate,b.CreditCardType,tz.ZoneName"
+                OrderByClause = " Order By tz.ZoneID,ds.SessionNumber,a.SaleDate,b.CreditCardType"
             Else
-                OtherCriteria = " Group By tz.ZoneID,ds.SessionNumber,b.CreditCardType,tz.ZoneName"
-                GroupOption = " Order By tz.ZoneID,ds.SessionNumber,totalAmount DESC"
+                GroupByClause = " Group By tz.ZoneID,ds.SessionNumber,b.CreditCardType,tz.ZoneName"
+                OrderByClause = " Order By tz.ZoneID,ds.SessionNumber,totalAmount DESC"
             End If
         ElseIf GroupByOption = 3 Then
             If GroupDate = True Then
-                OtherCriteria = " Group By tz.ZoneID,ds.SessionNumber,a.SaleDate,b.BankName,tz.ZoneName"
-                GroupOption = " Order By tz.ZoneID,ds.SessionNumber,a.SaleDate,b.BankName"
+                GroupByClause = " Group By tz.ZoneID,ds.SessionNumber,a.SaleDate,b.BankName,tz.ZoneName"
+                OrderByClause = " Order By tz.ZoneID,ds.SessionNumber,a.SaleDate,b.BankName"
             Else
-                OtherCriteria = " Group By tz.ZoneID,ds.SessionNumber,b.BankName,tz.ZoneName"
-                GroupOption = " Order By tz.ZoneID,ds.SessionNumber,totalAmount DESC"
+                GroupByClause = " Group By tz.ZoneID,ds.SessionNumber,b.BankName,tz.ZoneName"
+                OrderByClause = " Order By tz.ZoneID,ds.SessionNumber,totalAmount DESC"
             End If
         ElseIf GroupByOption = 4 Then
             If GroupDate = True Then
-                OtherCriteria = " Group By tz.ZoneID,ds.SessionNumber,a.SaleDate,b.BankName,b.CreditCardType,tz.ZoneName"
-                GroupOption = " Order By tz.ZoneID,ds.SessionNumber,a.SaleDate,b.BankName,b.CreditCardType"
+                GroupByClause = " Group By tz.ZoneID,ds.SessionNumber,a.SaleDate,b.BankName,b.CreditCardType,tz.ZoneName"
+                OrderByClause = " Order By tz.ZoneID,ds.SessionNumber,a.SaleDate,b.BankName,b.CreditCardType"
             Else
-                OtherCriteria = " Group By tz.ZoneID,ds.SessionNumber,b.BankName,b.CreditCardType,tz.ZoneName"
-                GroupOption = " Order By tz.ZoneID,ds.SessionNumber,totalAmount DESC"
+                GroupByClause = " Group By tz.ZoneID,ds.SessionNumber,b.BankName,b.CreditCardType,tz.ZoneName"
+                OrderByClause = " Order By tz.ZoneID,ds.SessionNumber,totalAmount DESC"
             End If
         Else
             If GroupDate = True Then
-                OtherCriteria = " Group By tz.ZoneID,ds.SessionNumber,a.SaleDate,tz.ZoneName"
-                GroupOption = " Order By tz.ZoneID,ds.SessionNumber,a.SaleDate"
+                GroupByClause = " Group By tz.ZoneID,ds.SessionNumber,a.SaleDate,tz.ZoneName"
+                OrderByClause = " Order By tz.ZoneID,ds.SessionNumber,a.SaleDate"
             Else
-                HeaderBar2 = " b.Amount As totalAmount"
+                AmountColumn = " b.Amount As totalAmount"
             End If
         End If
 
@@ -128,7 +128,7 @@ Public Class StReports
             tempA = SessionDT.Rows(i).Item("YDay").ToString & "-" & SessionDT.Rows(i).Item("MDay").ToString & "-" & SessionDT.Rows(i).Item("SDay").ToString
         Next
 
-        sqlStmt = "select " & HeaderBar2 & ",tz.ZoneID,ds.SessionNumber AS SessionID,tz.ZoneName,b.BankName AS BankNameID, c.BankName AS BankName,d.CCTypeID,d.CreditCardType,a.TransactionID,a.ComputerID,a.ReceiptID,a.ReceiptMonth,a.ReceiptYear,e.DocumentTypeHeader,a.SaleDate, b.CreditCardNo,b.ExpireMonth,b.ExpireYear from (ordertransaction" & ShopID & " a, paydetail" & ShopID & " b) LEFT OUTER JOIN BankName c ON b.BankName=c.BankNameID LEFT OUTER JOIN CreditCardType d ON b.CreditCardType=d.CCTypeID left outer join DocumentType e ON a.CloseComputerID=e.ComputerID AND e.LangID=" & LangID.ToString & " AND e.DocumentTypeID=8 " & " left outer join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID left outer join TableNo tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID left outer join DummySession ds ON ss.SessionID=ds.SessionID AND ss.ComputerID=ds.ComputerID where a.transactionid=b.transactionid AND a.ComputerID=b.ComputerID AND b.PayTypeID=2 AND a.TransactionStatusID=2 " & strCriteria & OtherCriteria & GroupOption
+        sqlStmt = "select " & AmountColumn & ",tz.ZoneID,ds.SessionNumber AS SessionID,tz.ZoneName,b.BankName AS BankNameID, c.BankName AS BankName,d.CCTypeID,d.CreditCardType,a.TransactionID,a.ComputerID,a.ReceiptID,a.ReceiptMonth,a.ReceiptYear,e.DocumentTypeHeader,a.SaleDate, b.CreditCardNo,b.ExpireMonth,b.ExpireYear from (ordertransaction" & ShopID & " a, paydetail" & ShopID & " b) LEFT OUTER JOIN BankName c ON b.BankName=c.BankNameID LEFT OUTER JOIN CreditCardType d ON b.CreditCardType=d.CCTypeID left outer join DocumentType e ON a.CloseComputerID=e.ComputerID AND e.LangID=" & LangID.ToString & " AND e.DocumentTypeID=8 " & " left outer join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID left outer join TableNo tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID left outer join DummySession ds ON ss.SessionID=ds.SessionID AND ss.ComputerID=ds.ComputerID where a.transactionid=b.transactionid AND a.ComputerID=b.ComputerID AND b.PayTypeID=2 AND a.TransactionStatusID=2 " & strCriteria & GroupByClause & OrderByClause
 
         CreditCardByZoneDT = objDB.List(sqlStmt, objCnn)
 
