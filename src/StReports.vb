@@ -23,7 +23,7 @@ Public Class StReports
         Dim Prefs As New CPreferences
         Dim CreditCardByZoneDT As Data.DataTable
         Dim OrderByClause As String
-        Dim sDate As Integer
+        Dim SessionNumber As Integer
         Dim i As Integer
         Dim SqlSession As String
 
@@ -109,23 +109,23 @@ Public Class StReports
         objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySession", objCnn)
         objDB.sqlExecute("create temporary table DummySession (SessionID int, ComputerID int, SessionNumber smallint, PRIMARY KEY (SessionID,ComputerID))", objCnn)
         Dim SessionDT As DataTable = objDB.List("select DAYOFMONTH(SessionDate) AS SDay, MONTH(SessionDate) AS MDay, YEAR(SessionDate) AS YDay, SessionID, ComputerID from Session where  0=0 " & SqlSession & " order by SessionDate,OpenSessionDateTime", objCnn)
-        Dim tempA As String = ""
-        Dim tempB As String = ""
-        sDate = 1
+        Dim PreviousDay As String = ""
+        Dim SessionDay As String = ""
+        SessionNumber = 1
         For i = 0 To SessionDT.Rows.Count - 1
-            tempB = SessionDT.Rows(i).Item("YDay").ToString & "-" & SessionDT.Rows(i).Item("MDay").ToString & "-" & SessionDT.Rows(i).Item("SDay").ToString
-            If tempB <> tempA Then
-                sDate = 1
+            SessionDay = SessionDT.Rows(i).Item("YDay").ToString & "-" & SessionDT.Rows(i).Item("MDay").ToString & "-" & SessionDT.Rows(i).Item("SDay").ToString
+            If SessionDay <> PreviousDay Then
+                SessionNumber = 1
             Else
-                sDate = sDate + 1
+                SessionNumber = SessionNumber + 1
             End If
 
             objDB.sqlExecute("insert into DummySession (SessionID,ComputerID,SessionNumber) values (" & _
                              SessionDT.Rows(i).Item("SessionID").ToString & "," & _
                              SessionDT.Rows(i).Item("ComputerID").ToString & "," & _
-                             sDate.ToString & ")", objCnn)
+                             SessionNumber.ToString & ")", objCnn)
 
-            tempA = SessionDT.Rows(i).Item("YDay").ToString & "-" & SessionDT.Rows(i).Item("MDay").ToString & "-" & SessionDT.Rows(i).Item("SDay").ToString
+            PreviousDay = SessionDT.Rows(i).Item("YDay").ToString & "-" & SessionDT.Rows(i).Item("MDay").ToString & "-" & SessionDT.Rows(i).Item("SDay").ToString
         Next
 
         sqlStmt = "select " & AmountColumn & ",tz.ZoneID,ds.SessionNumber AS SessionID,tz.ZoneName,b.BankName AS BankNameID, c.BankName AS BankName,d.CCTypeID,d.CreditCardType,a.TransactionID,a.ComputerID,a.ReceiptID,a.ReceiptMonth,a.ReceiptYear,e.DocumentTypeHeader,a.SaleDate, b.CreditCardNo,b.ExpireMonth,b.ExpireYear from (ordertransaction" & ShopID & " a, paydetail" & ShopID & " b) LEFT OUTER JOIN BankName c ON b.BankName=c.BankNameID LEFT OUTER JOIN CreditCardType d ON b.CreditCardType=d.CCTypeID left outer join DocumentType e ON a.CloseComputerID=e.ComputerID AND e.LangID=" & LangID.ToString & " AND e.DocumentTypeID=8 " & " left outer join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID left outer join TableNo tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID left outer join DummySession ds ON ss.SessionID=ds.SessionID AND ss.ComputerID=ds.ComputerID where a.transactionid=b.transactionid AND a.ComputerID=b.ComputerID AND b.PayTypeID=2 AND a.TransactionStatusID=2 " & strCriteria & GroupByClause & OrderByClause
