@@ -125,7 +125,7 @@ Public Class StReports
                              SessionDT.Rows(i).Item("ComputerID").ToString & "," & _
                              SessionNumber.ToString & ")", objCnn)
 
-            PreviousDay = SessionDT.Rows(i).Item("YDay").ToString & "-" & SessionDT.Rows(i).Item("MDay").ToString & "-" & SessionDT.Rows(i).Item("SDay").ToString
+            PreviousDay = SessionDay
         Next
 
         sqlStmt = "select " & AmountColumn & ",tz.ZoneID,ds.SessionNumber AS SessionID,tz.ZoneName,b.BankName AS BankNameID, c.BankName AS BankName,d.CCTypeID,d.CreditCardType,a.TransactionID,a.ComputerID,a.ReceiptID,a.ReceiptMonth,a.ReceiptYear,e.DocumentTypeHeader,a.SaleDate, b.CreditCardNo,b.ExpireMonth,b.ExpireYear from (ordertransaction" & ShopID & " a, paydetail" & ShopID & " b) LEFT OUTER JOIN BankName c ON b.BankName=c.BankNameID LEFT OUTER JOIN CreditCardType d ON b.CreditCardType=d.CCTypeID left outer join DocumentType e ON a.CloseComputerID=e.ComputerID AND e.LangID=" & LangID.ToString & " AND e.DocumentTypeID=8 " & " left outer join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID left outer join TableNo tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID left outer join DummySession ds ON ss.SessionID=ds.SessionID AND ss.ComputerID=ds.ComputerID where a.transactionid=b.transactionid AND a.ComputerID=b.ComputerID AND b.PayTypeID=2 AND a.TransactionStatusID=2 " & strCriteria & GroupByClause & OrderByClause
